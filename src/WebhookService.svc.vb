@@ -191,22 +191,9 @@ Public Class WebhookService
                     ' found in the CLIENTPATH folder.
                     AddHandler AppDomain.CurrentDomain.AssemblyResolve, New ResolveEventHandler(AddressOf ResolveEventHandler)
                     sendMessageToSocket("Ready to resolve.")
-                    Dim objExport As New ExportEpicorBO(_Payment, bCreateLine)
-
-                    sendMessageToSocket("Ready to export.")
-                    If objExport.exportReady = False Then
-                        sendMessageToSocket("Epicor Export is not ready.")
-                        oReturn.Result = False
-                        oReturn.Value = "Error Code 98A31B: Could not connect to Epicor"
+                    If exportEpicor(_Payment, bCreateLine, oReturn) = False Then
                         Return oReturn
-                    Else
-                        If objExport.exportPayments(_Payment, oReturn) = False Then
-                            sendMessageToSocket("SQL ExportPayments failed.")
-                            Return oReturn
-                        End If
                     End If
-                    objExport.Dispose()
-                    objExport = Nothing
                 Case "CUSTOM"
                     Dim objExport As New ExportCustom(_Payment, bCreateLine)
                     If objExport.exportReady = False Then
@@ -286,6 +273,32 @@ Public Class WebhookService
         oReturn.Value = "Result Code 000001: Payment stored."
         Return oReturn
 
+    End Function
+
+    ''' <summary>
+    ''' Kept out of PostPayment, which Mono compiles whole on its first call: compiling a use of
+    ''' ExportEpicorBO loads the ERP client's types, and that works only once the CLIENTPATH handler is
+    ''' registered. Returns False when PostPayment is to return oReturn as it is.
+    ''' </summary>
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Function exportEpicor(ByRef _Payment As PaymentSend, ByVal bCreateLine As Boolean, ByRef oReturn As PaymentReturn) As Boolean
+        Dim objExport As New ExportEpicorBO(_Payment, bCreateLine)
+
+        sendMessageToSocket("Ready to export.")
+        If objExport.exportReady = False Then
+            sendMessageToSocket("Epicor Export is not ready.")
+            oReturn.Result = False
+            oReturn.Value = "Error Code 98A31B: Could not connect to Epicor"
+            Return False
+        Else
+            If objExport.exportPayments(_Payment, oReturn) = False Then
+                sendMessageToSocket("SQL ExportPayments failed.")
+                Return False
+            End If
+        End If
+        objExport.Dispose()
+        objExport = Nothing
+        Return True
     End Function
 
     ''' <summary>
