@@ -81,7 +81,7 @@ Public Class ExportEpicorBO
             errItem = 5
             If IsNothing(_Payment.Company) OrElse _Payment.Company.ToString = "" Then
                 'Company not in record
-                sMsg.Append("Company")
+                sMsg.Append("Company,")
                 _PmtReturn.Result = False
                 _PmtReturn.Value = "Error Code 1333EP: Required Header fields missing: " & sMsg.ToString().Substring(0, sMsg.ToString().Length - 1)
                 Return False

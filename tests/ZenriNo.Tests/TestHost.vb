@@ -46,6 +46,17 @@ Public Module TestHost
         Return folder
     End Function
 
+    ''' <summary>
+    ''' The checkout's folder of the given path, found upward from the test assembly.
+    ''' </summary>
+    Public Function RepoPath(ByVal relative As String) As String
+        Dim folder As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not Directory.Exists(Path.Combine(folder.FullName, "stubs"))
+            folder = folder.Parent
+        End While
+        Return Path.Combine(folder.FullName, relative)
+    End Function
+
     Public Function Payment(ByVal company As String, ByVal amount As Decimal, ByVal ParamArray invoices As Object()) As PaymentSend
         Dim pmt As New PaymentSend With {.PmtID = "P-1001", .Customer = "CUST100", .Company = company, .PmtDate = New Date(2026, 12, 1),
             .PmtMethod = "CC", .PmtAmount = amount, .Currency = "USD", .ProcAcctType = "CC", .ProcAcctID = "4111", .WHParameter1 = "BANK1",
