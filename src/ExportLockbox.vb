@@ -430,11 +430,12 @@ Public Class ExportLockbox
         End Try
     End Function
     ''' <summary>
-    ''' Also stores the result in mostRecentFile. It takes the last name Directory.GetFiles returns
-    ''' for prefix*, or Nothing when none match.
+    ''' Also stores the result in mostRecentFile. It takes the last name, in name order, that
+    ''' Directory.GetFiles returns for prefix*, or Nothing when none match.
     ''' </summary>
     Private Function GetMostRecentFile(ByVal filepath As String, ByVal prefix As String) As String
         Dim lbxDirectory As String() = Directory.GetFiles(filepath, prefix & "*")
+        Array.Sort(lbxDirectory, StringComparer.Ordinal)
         If lbxDirectory.Length = 0 Then
             Return Nothing
         End If

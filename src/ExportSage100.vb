@@ -255,6 +255,7 @@ Public Class ExportSage100
       ' Company, currency and account type in the prefix give each combination its own chain of
       ' files.
       Dim filePaths As String() = Directory.GetFiles(filepath, prefix + "*")
+      Array.Sort(filePaths, StringComparer.Ordinal)
       If filePaths.Length = 0 Then Return Nothing
       Dim newestFile = filePaths.LastOrDefault()
       mostRecentFile = newestFile

@@ -249,6 +249,7 @@ Public Class ExportSageX3
             discDetail.Append(delimiter)
             discDetail.Append(delimiter)
             discDetail.Append(delimiter)
+            discDetail.Append(vbCrLf)
 
             transactionCodes.Add(discDetail)
 
