@@ -16,7 +16,7 @@ Public Class ExportSQL
     Dim sqlPassword As String
     Dim sqlDatabase As String
     Dim createForUnappliedAmt As Boolean
-    Dim oCommon As Common
+    Dim oCommon As New Common
     Private disposedValue As Boolean 'to detect redundant calls
 
 
@@ -263,6 +263,11 @@ Public Class ExportSQL
             sqlCmd.Parameters("@BilledToCustomer").Value = ""
             sqlCmd.Parameters("@SoldToCustomer").Value = ""
             sqlCmd.Parameters("@InvoiceKey").Value = ""
+            ' Without invoice lines the surcharge and invoice UDF parameters were never given a
+            ' value, and SQL Server refuses a parameter that has none.
+            For Each unset As SqlClient.SqlParameter In sqlCmd.Parameters
+                If unset.Value Is Nothing Then unset.Value = If(unset.SqlDbType = SqlDbType.Decimal, CObj(0D), "")
+            Next
 
             sqlCmd.ExecuteNonQuery()
         End If
