@@ -1,15 +1,19 @@
 ' Stand-in for the ERP client's adapters (Erp.Adapters.*). Customers come from customers.csv
 ' beside this assembly; what Update saves is written as text files in the folder "posted" beside
 ' it, one file a cash group and one a receipt with its lines.
+Imports System.Globalization
 Imports System.IO
 Imports Erp.BO
 
 Namespace Erp.Adapters
+    ''' <summary>
+    ''' The stand-in's own plumbing: the session that BOConnect finds through the launch object.
+    ''' </summary>
     Public MustInherit Class AdapterBase
         Private ReadOnly launch As Ice.Lib.Framework.ILaunch
         Private session As Ice.Core.Session
 
-        Protected Sub New(ByVal launch As Ice.Lib.Framework.ILaunch)
+        Friend Sub New(ByVal launch As Ice.Lib.Framework.ILaunch)
             Me.launch = launch
         End Sub
 
@@ -118,12 +122,13 @@ Namespace Erp.Adapters
 
         Public Sub Update()
             For Each head As CashRecDataSet.CashHeadRow In CashRecData.CashHead
-                Dim text As New System.Text.StringBuilder
-                For Each field As String In {"GroupID", "HeadNum", "TranType", "CustID", "CustNum", "DocTranAmt", "ReceiptAmt", "TranDate", "ReceiptDate", "CurrencyCode", "ReceiptCurrencyCode", "CheckRef", "OnAccount"}
-                    text.AppendLine(field & "=" & Convert.ToString(CallByName(head, field, CallType.Get), Globalization.CultureInfo.InvariantCulture))
-                Next
+                Dim text As New System.Text.StringBuilder(String.Format(CultureInfo.InvariantCulture,
+                    "GroupID={0}{13}HeadNum={1}{13}TranType={2}{13}CustID={3}{13}CustNum={4}{13}DocTranAmt={5}{13}ReceiptAmt={6}{13}" &
+                    "TranDate={7:yyyy-MM-dd}{13}ReceiptDate={8:yyyy-MM-dd}{13}CurrencyCode={9}{13}ReceiptCurrencyCode={10}{13}CheckRef={11}{13}OnAccount={12}{13}",
+                    head.GroupID, head.HeadNum, head.TranType, head.CustID, head.CustNum, head.DocTranAmt, head.ReceiptAmt,
+                    head.TranDate, head.ReceiptDate, head.CurrencyCode, head.ReceiptCurrencyCode, head.CheckRef, head.OnAccount, Environment.NewLine))
                 For Each dtl As CashRecDataSet.CashDtlRow In CashRecData.CashDtl.Where(Function(d) d.GroupID = head.GroupID AndAlso d.HeadNum = head.HeadNum)
-                    text.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "CashDtl={0}|{1:yyyy-MM-dd}|{2}", dtl.InvoiceNum, dtl.ApplyDate, dtl.DocTranAmt))
+                    text.AppendLine(String.Format(CultureInfo.InvariantCulture, "CashDtl={0}|{1:yyyy-MM-dd}|{2}", dtl.InvoiceNum, dtl.ApplyDate, dtl.DocTranAmt))
                 Next
                 File.WriteAllText(PostedFile("CashRec", head.Company, head.GroupID, head.HeadNum.ToString()), text.ToString())
             Next

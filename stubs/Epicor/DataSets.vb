@@ -5,8 +5,8 @@ Namespace Erp.BO
         Public ReadOnly Property Customer As New List(Of CustomerRow)
 
         Public Class CustomerRow
-            Public Property Company As String
-            Public Property CustID As String
+            Friend Property Company As String
+            Friend Property CustID As String
             Public Property CustNum As Integer
         End Class
     End Class
@@ -15,7 +15,7 @@ Namespace Erp.BO
         Public ReadOnly Property CashGrp As New List(Of CashGrpRow)
 
         Public Class CashGrpRow
-            Public Property Company As String
+            Friend Property Company As String
             Public Property GroupID As String
             Public Property BankAcctID As String
             Friend Saved As Boolean
@@ -27,10 +27,10 @@ Namespace Erp.BO
         Public ReadOnly Property CashDtl As New List(Of CashDtlRow)
 
         Public Class CashHeadRow
-            Public Property Company As String
+            Friend Property Company As String
             Public Property GroupID As String
             Public Property HeadNum As Integer
-            Public Property TranType As String
+            Friend Property TranType As String
             Public Property CustID As String
             Public Property CustNum As Integer
             Public Property DocTranAmt As Decimal
@@ -44,9 +44,9 @@ Namespace Erp.BO
         End Class
 
         Public Class CashDtlRow
-            Public Property GroupID As String
-            Public Property HeadNum As Integer
-            Public Property InvoiceNum As String
+            Friend Property GroupID As String
+            Friend Property HeadNum As Integer
+            Friend Property InvoiceNum As String
             Public Property ApplyDate As Date
             Public Property DocTranAmt As Decimal
         End Class

@@ -11,12 +11,10 @@ Namespace Ice.Core
     Public Class Session
         Implements IDisposable
 
-        Public Property UserID As String
         Public Property CompanyID As String
 
         Public Sub New(ByVal userID As String, ByVal password As String, ByVal connectionString As String)
             If String.IsNullOrEmpty(userID) Then Throw New UnauthorizedAccessException("Session refused: no user ID.")
-            Me.UserID = userID
         End Sub
 
         Public Sub New(ByVal userID As String, ByVal password As String, ByVal connectionString As String, ByVal licenseType As String,
