@@ -70,7 +70,9 @@ Public Class TdsSession
     End Sub
 
     ''' <summary>
-    ''' Reads packets up to the one marked end-of-message; Nothing when the client has gone.
+    ''' Reads packets up to the one marked end-of-message; Nothing when the client has gone. The
+    ''' reset flag of a pooled connection's next request needs nothing here: a session keeps no state
+    ''' but its number.
     ''' </summary>
     Private Function ReadMessage(ByRef messageType As Byte) As Byte()
         Dim payload As New MemoryStream()

@@ -68,7 +68,7 @@ Public Class PostPaymentTests
 
     <Fact>
     Public Sub CsvWithoutFolderCannotSave()
-        Configure("exportType", "CSV", "outfilePath", Path.Combine(NewFolder(), "missing"), "outfileSuffix", "csv")
+        Configure("exportType", "CSV", "outfileSuffix", "csv")
         Dim answer As PaymentReturn = Post(Payment("ACME", 10D))
         Assert.False(answer.Result)
         Assert.Equal("Error Code 7FE8CB: Could not save data", answer.Value)
