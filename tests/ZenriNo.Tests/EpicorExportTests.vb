@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports Xunit
 
@@ -81,8 +80,7 @@ Public Class EpicorExportTests
 
     <Fact>
     Public Sub ReportsEmptyInvoiceAndSavesTheRest()
-        Dim listener As New TcpListener(Dns.GetHostEntry(Dns.GetHostName()).AddressList(0), 11000)
-        listener.Start()
+        Dim listener As TcpListener = DiagnosticsListener()
         Try
             Configure("exportType", "EPICOR", "KINETICCONNECTION", "True", "CLIENTPATH", clientPath, "EnableLogging", "True",
                       "DSN_EPICOR_UID", "U2FsdGVkX1/8wMow4sAoaxrL4EsQIqD4qiLKFW90H3M=")

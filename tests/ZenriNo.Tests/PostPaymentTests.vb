@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports Xunit
@@ -76,8 +75,7 @@ Public Class PostPaymentTests
 
     <Fact>
     Public Sub SendsDiagnosticsOnlyWithLogging()
-        Dim listener As New TcpListener(Dns.GetHostEntry(Dns.GetHostName()).AddressList(0), 11000)
-        listener.Start()
+        Dim listener As TcpListener = DiagnosticsListener()
         Try
             Configure("exportType", "VERSION", "EnableLogging", "False")
             Post(Payment("ACME", 10D))

@@ -1,8 +1,6 @@
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports Xunit
 
 ''' <summary>
@@ -16,10 +14,7 @@ Public Class SqlExportTests
     Private ReadOnly connectionString As String
 
     Public Sub New()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port As Integer = FreePort()
         Dim database As String = Path.Combine(NewFolder(), "staging.db")
         standIn = Process.Start(New ProcessStartInfo("mono", String.Join(" ", {RepoPath("stubs/SqlServer/bin/SqlServer.exe"), port.ToString(), database,
                                 RepoPath("src/Sql/StagingTables.sql")})) With {.UseShellExecute = False, .RedirectStandardOutput = True})

@@ -90,13 +90,25 @@ Public Module TestHost
         End Using
     End Function
 
+    Public Function FreePort() As Integer
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+    End Function
+
+    ''' <summary>
+    ''' A listener where the service sends its diagnostics: port 11000 of the host name's first address.
+    ''' </summary>
+    Public Function DiagnosticsListener() As Sockets.TcpListener
+        Dim listener As New Sockets.TcpListener(Dns.GetHostEntry(Dns.GetHostName()).AddressList(0), 11000)
+        listener.Start()
+        Return listener
+    End Function
+
     Private Function ServiceUri() As String
         If host Is Nothing Then
-            Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-            probe.Start()
-            Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-            probe.Stop()
-            baseUri = "http://127.0.0.1:" & port & "/"
+            baseUri = "http://127.0.0.1:" & FreePort() & "/"
             host = New WebServiceHost(GetType(WebhookService), New Uri(baseUri))
             host.Open()
         End If
