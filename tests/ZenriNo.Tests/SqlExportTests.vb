@@ -19,7 +19,7 @@ Public Class SqlExportTests
         standIn = Process.Start(New ProcessStartInfo("mono", String.Join(" ", {RepoPath("stubs/SqlServer/bin/SqlServer.exe"), port.ToString(), database,
                                 RepoPath("src/Sql/StagingTables.sql")})) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         standIn.StandardOutput.ReadLine()
-        connectionString = "Server=127.0.0.1," & port & ";Database=Staging;User ID=sa;Password=stand-in;Encrypt=false"
+        connectionString = "Server=127.0.0.1," & port & ";Database=Staging;User ID=sa;Password=stand-in;Encrypt=false;Enlist=false"
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -90,7 +90,7 @@ Public Class SqlExportTests
 
     <Theory, InlineData("SQL"), InlineData("SAGE500")>
     Public Sub ServerThatIsNotRunningGivesAnError(ByVal exportType As String)
-        Use(exportType, "Server=127.0.0.1,1;Database=Staging;User ID=sa;Password=stand-in;Encrypt=false;Connect Timeout=3")
+        Use(exportType, "Server=127.0.0.1,1;Database=Staging;User ID=sa;Password=stand-in;Encrypt=false;Enlist=false;Connect Timeout=3")
         Dim answer As PaymentReturn = Post(Payment("ACME", 25D))
         Assert.False(answer.Result)
         Assert.StartsWith("Error Code 96AF32", answer.Value)
