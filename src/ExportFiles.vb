@@ -282,7 +282,6 @@ Public Class ExportTouchpoint
             oneLineAppl.Append(",")
             oneLineAppl.Append(commaSafe(_Payment.WHParameter2, ","))  'Email address for invoice notifications
             outApplContents.Add(oneLineAppl)
-            outApplContents.Add(oneLineAppl)    'Add twice because unapplied amount having both a "from" and "to" invoice
             pymtLineApplCreated = True
         End If
 
@@ -556,7 +555,7 @@ Public Class ExportCSV
         Next
         FileClose(ExportFileWriteFN)
 
-        If outfilePrefix <> temporarySuffix Then   'changes the file name on the tmp file
+        If outfileSuffix <> temporarySuffix Then   'changes the file name on the tmp file
             outfileFullPath = outfilePath & outfilePrefix & outfileName & outfileSuffix  'to export suffix...
             IO.File.Move(outfilePath & outfilePrefix & outfileName & temporarySuffix, outfileFullPath) 'and as long as the tmp file is different from export file
         End If

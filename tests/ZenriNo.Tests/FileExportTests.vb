@@ -35,13 +35,12 @@ Public Class FileExportTests
         Assert.EndsWith(",P-1001,1,,12/01/2026,USD,0,0,,150,,,BANK1,1,1,ACME,,,150,,", Lines(names(1))(1))
         Assert.Equal({"ACME,CUST100,Cash Receipt,P-1001,Sales/Invoice,INV-1,12/01/2026,100,",
                       "ACME,CUST100,Cash Receipt,P-1001,Sales/Invoice,INV-2,12/01/2026,40,",
-                      "ACME,CUST100,Cash Receipt,P-1001,,,12/01/2026,10,",
                       "ACME,CUST100,Cash Receipt,P-1001,,,12/01/2026,10,"}, Lines(names(0)).Skip(1))
 
         Directory.Delete(folder, True)
         Directory.CreateDirectory(folder)
         Assert.True(Post(Payment("ACME", 25D)).Result)
-        Assert.Equal({"ACME,CUST100,Cash Receipt,P-1001,,,12/01/2026,25,", "ACME,CUST100,Cash Receipt,P-1001,,,12/01/2026,25,"},
+        Assert.Equal({"ACME,CUST100,Cash Receipt,P-1001,,,12/01/2026,25,"},
                      Lines(Written().First(Function(n) n.EndsWith(".appl"))).Skip(1))
     End Sub
 
