@@ -49,13 +49,13 @@ Public Class ExportCustom
         ElseIf setTimeStamp.ToLower = "hourly" Then
             timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString
         ElseIf setTimeStamp.ToLower = "full" Then
-            timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString _
-                & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+            timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString("d2") _
+                & Now.Minute.ToString("d2") & Now.Second.ToString("d2") & Now.Millisecond.ToString("d3")
         ElseIf setTimeStamp.ToLower = "none" Then
             timeStamp = ""
         Else
-            timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString _
-                & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+            timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString("d2") _
+                & Now.Minute.ToString("d2") & Now.Second.ToString("d2") & Now.Millisecond.ToString("d3")
         End If
 
         If Not IsNothing(_Payment.Company) Then
@@ -249,10 +249,11 @@ Public Class ExportCustom
                     If splitTranName.Count > 2 Then
                         '---That is a problem, set the first two in any case and then put the rest in the next fields
                         concatTranName = ""
-                        For Each splitPiece In splitTranName
-                            If splitPiece = splitTranName(splitTranName.Length - 2) Then
+                        For pieceIndex As Integer = 0 To splitTranName.Length - 1
+                            Dim splitPiece As String = splitTranName(pieceIndex)
+                            If pieceIndex = splitTranName.Length - 2 Then
                                 concatTranName = concatTranName & splitPiece
-                            ElseIf splitPiece = splitTranName(splitTranName.Length - 1) Then
+                            ElseIf pieceIndex = splitTranName.Length - 1 Then
                             Else
                                 concatTranName = concatTranName & splitPiece & "-"
                             End If
@@ -347,7 +348,7 @@ Public Class ExportCustom
                 PrintLine(tempfileNumber, singleLine.ToString)
             Next
             FileClose(tempfileNumber)
-            If Not outfilePrefix = temporarySuffix Then
+            If Not outfileSuffix = temporarySuffix Then
                 copyfileName = outfilePath & outfilePrefix & timeStamp & outfileSuffix
                 'any rename needs to correlate 1 to 1 with the tmp name
                 File.Move(tempfileName, copyfileName)
@@ -363,10 +364,9 @@ Public Class ExportCustom
         If IsNothing(toCheck) Then
             Return ""
         End If
-        ' Callers never pass a separator, so quoting keys on a comma even when delimiter is
-        ' configured as something else.
-        If InStr(toCheck, separator) Then
-            Return quote & toCheck & quote
+        ' A comma or the configured delimiter quotes the field, and quotes inside it are doubled.
+        If InStr(toCheck, separator) OrElse InStr(toCheck, delimiter) Then
+            Return quote & toCheck.Replace(quote, quote & quote) & quote
         Else
             Return toCheck
         End If

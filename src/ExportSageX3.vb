@@ -54,12 +54,12 @@ Public Class ExportSageX3
             ' length varies.
             timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString
         ElseIf setTimeStamp.ToLower = "full" Then
-            timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+            timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString("d2") & Now.Minute.ToString("d2") & Now.Second.ToString("d2") & Now.Millisecond.ToString("d3")
         ElseIf setTimeStamp.ToLower = "none" Then
             timeStamp = ""
         Else
             ' default if value is empty or is invalid the value
-            timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+            timeStamp = Now.Year.ToString & Now.Month.ToString("d2") & Now.Day.ToString("d2") & Now.Hour.ToString("d2") & Now.Minute.ToString("d2") & Now.Second.ToString("d2") & Now.Millisecond.ToString("d3")
         End If
 
         ' The company is added to the prefix with underscores. Prefix "PMT" and company "C1" give
@@ -203,10 +203,11 @@ Public Class ExportSageX3
                 splitTranName = Split(invoice.InvoiceToPay, "-")
                 If splitTranName.Count > 2 Then
                     concatTranName = ""
-                    For Each itemValue As String In splitTranName
-                        If itemValue = splitTranName(splitTranName.Length - 2) Then
+                    For itemIndex As Integer = 0 To splitTranName.Length - 1
+                        Dim itemValue As String = splitTranName(itemIndex)
+                        If itemIndex = splitTranName.Length - 2 Then
                             concatTranName &= itemValue
-                        ElseIf itemValue = splitTranName(splitTranName.Length - 1) Then
+                        ElseIf itemIndex = splitTranName.Length - 1 Then
                             'concatenation completed
                         Else
                             concatTranName &= itemValue & "-"
@@ -273,12 +274,12 @@ Public Class ExportSageX3
     End Function
 
     ''' <summary>
-    ''' The value is quoted only when it contains the separator, a comma by default. Nothing gives
-    ''' an empty string.
+    ''' The value is quoted only when it contains the separator, a comma by default, or the file's
+    ''' delimiter. Nothing gives an empty string.
     ''' </summary>
     Private Function commaSafe(ByVal toCheck As String, Optional ByVal separator As String = ",", Optional ByVal quote As String = """") As String
         If IsNothing(toCheck) Then Return ""
-        If InStr(toCheck, separator) Then
+        If InStr(toCheck, separator) OrElse InStr(toCheck, delimiter) Then
             Return quote & toCheck & quote
         Else
             Return toCheck

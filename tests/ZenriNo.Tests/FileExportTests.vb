@@ -47,7 +47,7 @@ Public Class FileExportTests
     <Fact>
     Public Sub CustomAppendsToTheDailyFile()
         Use("CUSTOM", "setTimeStamp", "daily", "dailyCutoff", "0", "delimiter", ";", "tranName", "TRANNO", "USDCurrencyConversion", "US$")
-        Assert.True(Post(Payment("ACME", 150D, "SC1-2-3", 100D, "INV-7", 40D)).Result)
+        Assert.True(Post(Payment("ACME", 150D, "SC1-2-SC1", 100D, "INV-7", 40D)).Result)
         Assert.True(Post(Payment("ACME", 25D)).Result)
         Assert.Equal({"ACME_" & Now.ToString("yyyyMMdd") & ".txt"}, Written())
         Dim rows As String() = Lines(Written()(0))
@@ -77,7 +77,7 @@ Public Class FileExportTests
     <Fact>
     Public Sub SageX3WritesPaymentAndDetailLines()
         Use("SAGEX3", "setTimeStamp", "none")
-        Assert.True(Post(Payment("ACME", 100D, "SC1-2-3", 60D, "CM9", -5D, "INV-7", 30D)).Result)
+        Assert.True(Post(Payment("ACME", 100D, "SC1-2-SC1", 60D, "CM9", -5D, "INV-7", 30D)).Result)
         Dim credit As PaymentSend = Payment("ACME", 25D)
         credit.ProcAcctType = "ACH"
         Assert.True(Post(credit).Result)
