@@ -28,7 +28,7 @@ Public Class ExportLockbox
     Private recentCurrentDiff As Int16 = 0
     Private timeStamp As String
     Private hourCutoff As Int16 = 0
-    Private fileDay As String = Date.Now.Day.ToString
+    Private fileDate As Date = Date.Now
     Private afterCutoff As Boolean = False
     Private tempfileName As String
     Private copyfileName As String
@@ -38,9 +38,9 @@ Public Class ExportLockbox
     Private createForUnappliedAmt As Boolean
 
     Public Sub New(ByRef _Payment As PaymentSend, createLineForUnappliedAmt As Boolean)
-        ' safeAppSettings turns a missing key into an empty string, and an empty or non-numeric
-        ' dailyCutoff or hourCutoff makes this conversion throw.
-        Me.cutoffDays = safeAppSettings("dailyCutoff")
+        ' safeAppSettings turns a missing key into an empty string. An empty dailyCutoff leaves 0;
+        ' a non-numeric one, or an empty or non-numeric hourCutoff, makes this conversion throw.
+        If safeAppSettings("dailyCutoff") <> "" Then Me.cutoffDays = safeAppSettings("dailyCutoff")
         Me.hourCutoff = safeAppSettings("hourCutoff")
         Me.outfilePath = safeAppSettings("outfilePath")
         Me.outfilePrefix = safeAppSettings("outfilePrefix")
@@ -59,10 +59,10 @@ Public Class ExportLockbox
             procAcctNum = "0002"
         End If
 
-        ' At or after hourCutoff the day field names the next day: with hourCutoff 15 at 16:00 on
-        ' the 9th, fileDay is 10. afterCutoff then forces a new file.
+        ' At or after hourCutoff the file header names the next day: with hourCutoff 15 at 16:00 on
+        ' the 31st of May, fileDate is the 1st of June. afterCutoff then forces a new file.
         If Me.hourCutoff <= Date.Now.Hour Then
-            Me.fileDay = Date.Now.Day + CDbl(1.ToString())
+            Me.fileDate = Date.Now.AddDays(1)
             Me.afterCutoff = True
         End If
 
@@ -94,9 +94,9 @@ Public Class ExportLockbox
             End If
             Me.createForUnappliedAmt = createLineForUnappliedAmt
         End If
-        ' This runs even when exportReady is False, and Directory.GetFiles throws on an empty
+        ' Only a ready exporter looks, since Directory.GetFiles throws on an empty or missing
         ' outfilePath.
-        Me.mostRecentFile = Me.GetMostRecentFile(Me.outfilePath, Me.outfilePrefix)
+        If Me.exportReady Then Me.mostRecentFile = Me.GetMostRecentFile(Me.outfilePath, Me.outfilePrefix)
         Me.tempfileName = Me.outfilePath & Me.outfilePrefix & Me.timeStamp & Me.temporarySuffix
         Me.copyfileName = Me.outfilePath & Me.outfilePrefix & Me.timeStamp & Me.outfileSuffix
     End Sub 'new
@@ -115,8 +115,8 @@ Public Class ExportLockbox
         Dim lockboxCount As Integer = 1
         ' Totals begin with this payment, and amounts from an existing file are added while it is
         ' read.
-        Dim totalCredits As Single = _Payment.PmtAmount
-        Dim totalLines As Single = _Payment.PmtAmount
+        Dim totalCredits As Decimal = _Payment.PmtAmount
+        Dim totalLines As Decimal = _Payment.PmtAmount
 
         If requiredStrings.Length > 0 Then
             _PmtReturn.Result = False
@@ -144,9 +144,9 @@ Public Class ExportLockbox
             header1.Append("00")
             header1.Append(Me.GetValidString(Me.bankOrigin, 10, " ", kRight))
             header1.Append(Me.GetValidString(Me.bankRouting, 10, " ", kRight))
-            header1.Append(Me.GetValidString(Date.Now.Year.ToString, 2, " ", kRight))
-            header1.Append(Me.GetValidString(Date.Now.Month.ToString, 2, "0", kRight))
-            header1.Append(Me.GetValidString(Me.fileDay, 2, "0", kRight))
+            header1.Append(Me.GetValidString(Me.fileDate.Year.ToString, 2, " ", kRight))
+            header1.Append(Me.GetValidString(Me.fileDate.Month.ToString, 2, "0", kRight))
+            header1.Append(Me.GetValidString(Me.fileDate.Day.ToString, 2, "0", kRight))
             header1.Append(Me.GetValidString(procAcctNum, 4, "0", kRight))
             header1.Append(Me.GetValidString("", 57, " ", kRight))
             BAIstrs.Add(header1)
@@ -195,7 +195,7 @@ Public Class ExportLockbox
                         If daysToEffDate = 0 Then
                             Dim wholeDollars As String = lineFile.Substring(6 + 1, 8)
                             Dim pennies As String = lineFile.Substring(6 + 9, 2)
-                            Dim pmtAmt As Single = wholeDollars & "." & pennies
+                            Dim pmtAmt As Decimal = wholeDollars & "." & pennies
                             totalLines += pmtAmt
                             pmtCount += 1
                         End If
@@ -215,7 +215,7 @@ Public Class ExportLockbox
                         Dim lbxPmtTot As Int16 = lineFile.Substring(21, 3)
                         Dim wholeDollars As String = lineFile.Substring(21 + 3, 8)
                         Dim pennies As String = lineFile.Substring(21 + 11, 2)
-                        Dim lbxTotalAmt As Single = wholeDollars & "." & pennies
+                        Dim lbxTotalAmt As Decimal = wholeDollars & "." & pennies
                         totalCredits += lbxTotalAmt
                         pmtCount2 += lbxPmtTot
                     End If
@@ -233,18 +233,21 @@ Public Class ExportLockbox
 
         ' A new 5 record is written for a new file, or when the latest existing 5 record is dated
         ' at least one day before this payment.
-        If Me.recentCurrentDiff >= Me.cutoffDays Or daysToEffDate >= 1 Or Me.mostRecentFile Is Nothing Then
+        If Me.recentCurrentDiff >= Me.cutoffDays Or daysToEffDate >= 1 Or Me.mostRecentFile Is Nothing Or Me.afterCutoff Then
             Dim lockboxHeader As New StringBuilder("5") 'lockbox header 010
             lockboxHeader.Append(Me.GetValidString(lockboxCount, 3, "0", kRight)) 'lockbox number
             lockboxHeader.Append("   ")
             lockboxHeader.Append(Me.GetValidString(Me.bankLockbox, 7, " ", kRight)) 'bank lockbox
             lockboxHeader.Append(Me.GetValidString(_Payment.PmtDate.Year.ToString, 2, " ", kRight))
             lockboxHeader.Append(Me.GetValidString(_Payment.PmtDate.Month.ToString, 2, "0", kRight))
-            lockboxHeader.Append(Me.GetValidString(Me.fileDay, 2, "0", kRight))
+            lockboxHeader.Append(Me.GetValidString(_Payment.PmtDate.Day.ToString, 2, "0", kRight))
             lockboxHeader.Append(Me.GetValidString(Me.bankOrigin, 10, " ", kRight))
             lockboxHeader.Append(Me.GetValidString(Me.bankRouting, 10, " ", kLeft))
             lockboxHeader.Append(Me.GetValidString("", 50, " ", kRight))
             BAIstrs.Add(lockboxHeader)
+        Else
+            ' The payment joins the latest lockbox, the last 5 record read.
+            lockboxCount -= 1
         End If
         'pmtDetailHeader
         Dim pmtDetailHeader As New StringBuilder("6") 'Detail header 070
@@ -275,10 +278,11 @@ Public Class ExportLockbox
                     If tranStructure.ToUpper = "TRANNO" Then
                         If splitInvoices.Count > 2 Then
                             Dim combineInvoices As String = ""
-                            For Each invcPart In splitInvoices
-                                If invcPart = splitInvoices(splitInvoices.Length - 2) Then
+                            For invcIndex As Integer = 0 To splitInvoices.Length - 1
+                                Dim invcPart As String = splitInvoices(invcIndex)
+                                If invcIndex = splitInvoices.Length - 2 Then
                                     combineInvoices &= invcPart
-                                ElseIf invcPart <> splitInvoices(splitInvoices.Length - 1) Then
+                                ElseIf invcIndex <> splitInvoices.Length - 1 Then
                                     combineInvoices &= invcPart & "-"
                                 End If
                             Next
@@ -347,7 +351,7 @@ Public Class ExportLockbox
         pmtDetailTotal.Append(Me.GetValidString(Me.bankLockbox, 7, " ", kLeft))
         pmtDetailTotal.Append(Me.GetValidString(_Payment.PmtDate.Year.ToString, 2, " ", kRight))
         pmtDetailTotal.Append(Me.GetValidString(_Payment.PmtDate.Month.ToString, 2, "0", kRight))
-        pmtDetailTotal.Append(Me.GetValidString(Me.fileDay, 2, "0", kRight))
+        pmtDetailTotal.Append(Me.GetValidString(_Payment.PmtDate.Day.ToString, 2, "0", kRight))
         pmtDetailTotal.Append(Me.GetValidString(pmtCount, 3, "0", kRight)) 'count of records
         pmtDetailTotal.Append(Me.GetValidString(Replace(totalLines.ToString("0.00"), ".", ""), 10, "0", kRight))
         pmtDetailTotal.Append(Me.GetValidString(" ", 47, " ", kLeft))
@@ -360,7 +364,7 @@ Public Class ExportLockbox
         lockboxTotal.Append(Me.GetValidString(Me.bankLockbox, 7, " ", kLeft))
         lockboxTotal.Append(Me.GetValidString(_Payment.PmtDate.Year.ToString, 2, " ", kRight))
         lockboxTotal.Append(Me.GetValidString(_Payment.PmtDate.Month.ToString, 2, "0", kRight))
-        lockboxTotal.Append(Me.GetValidString(Me.fileDay, 2, "0", kRight))
+        lockboxTotal.Append(Me.GetValidString(_Payment.PmtDate.Day.ToString, 2, "0", kRight))
         ' Starts at 1 for this payment and adds the count from every 7 record read, so it spans
         ' all lockboxes in the file. totalCredits is built the same way.
         lockboxTotal.Append(Me.GetValidString(pmtCount2, 3, "0", kRight)) 'count of records in lockbox
@@ -398,7 +402,7 @@ Public Class ExportLockbox
             Next
             FileClose(CType(fileNum, Integer))
 
-            If Me.outfilePrefix <> Me.temporarySuffix Then
+            If Me.outfileSuffix <> Me.temporarySuffix Then
                 Me.copyfileName = Me.outfilePath & Me.outfilePrefix & Me.timeStamp & Me.outfileSuffix
                 File.Move(Me.tempfileName, Me.copyfileName)
             End If
@@ -431,10 +435,10 @@ Public Class ExportLockbox
     End Function
     ''' <summary>
     ''' Also stores the result in mostRecentFile. It takes the last name, in name order, that
-    ''' Directory.GetFiles returns for prefix*, or Nothing when none match.
+    ''' Directory.GetFiles returns for prefix*outfileSuffix, or Nothing when none match.
     ''' </summary>
     Private Function GetMostRecentFile(ByVal filepath As String, ByVal prefix As String) As String
-        Dim lbxDirectory As String() = Directory.GetFiles(filepath, prefix & "*")
+        Dim lbxDirectory As String() = Directory.GetFiles(filepath, prefix & "*" & Me.outfileSuffix)
         Array.Sort(lbxDirectory, StringComparer.Ordinal)
         If lbxDirectory.Length = 0 Then
             Return Nothing

@@ -10,7 +10,7 @@ Public Class ExportSage100
    Private outfilePrefix As String
    Private outfileSuffix As String
    Private temporarySuffix As String
-   Public fileTotal As Single = 0.0
+   Public fileTotal As Decimal = 0
    ''' <summary>
    ''' The MM/dd/yyyy date of creation only goes into headers of new files. Appended files keep
    ''' their original header date.
@@ -26,7 +26,7 @@ Public Class ExportSage100
    Private createForUnappliedAmt As Boolean
 
    Public Sub New(ByRef _Payment As PaymentSend, ByVal createLineForUnappliedAmt As Boolean)
-      cutoffDays = safeAppSettings("dailyCutoff")
+      If safeAppSettings("dailyCutoff") <> "" Then cutoffDays = safeAppSettings("dailyCutoff")
       outfilePath = safeAppSettings("outfilePath")
       outfilePrefix = safeAppSettings("outfilePrefix")
       outfileSuffix = safeAppSettings("outfileSuffix")
@@ -65,7 +65,7 @@ Public Class ExportSage100
 
       End If
 
-      mostRecentFile = GetMostRecentFile(outfilePath, outfilePrefix)
+      If exportReady Then mostRecentFile = GetMostRecentFile(outfilePath, outfilePrefix)
       tempfileName = outfilePath + outfilePrefix + timeStamp + temporarySuffix
       copyfileName = outfilePath + outfilePrefix + timeStamp + outfileSuffix
 
@@ -95,7 +95,7 @@ Public Class ExportSage100
       ' A cutoff of 0 makes every payment start a new file, since the difference is never below
       ' 0.
       If recentCurrentDiff >= cutoffDays Or mostRecentFile Is Nothing Then
-         fileTotal += Convert.ToSingle(_Payment.PmtAmount)
+         fileTotal += _Payment.PmtAmount
          Dim headerTotal As New StringBuilder("H")
          headerTotal.Append(delimiter)
          headerTotal.Append(pmtDate)
@@ -121,7 +121,7 @@ Public Class ExportSage100
                   dateHeader = line.Split(New Char() {delimiter})(1)
                   ' The new total is the old header total plus this payment, e.g. 150.00 +
                   ' 25.50 gives 175.50.
-                  fileTotal = fileTotal + CDbl(headerTotal) + Convert.ToDouble(_Payment.PmtAmount)
+                  fileTotal = fileTotal + CDec(headerTotal) + _Payment.PmtAmount
                Else
                   ' The old H line is not copied. A new header with the original date and the
                   ' updated total is inserted before the first other line.
@@ -149,9 +149,9 @@ Public Class ExportSage100
       ' Write the document
       Dim writeDLine As New StringBuilder("D")
       writeDLine.Append(delimiter)
-      writeDLine.Append(_Payment.Customer)
+      writeDLine.Append(commaSafe(_Payment.Customer))
       writeDLine.Append(delimiter)
-      writeDLine.Append(_Payment.PmtID)
+      writeDLine.Append(commaSafe(_Payment.PmtID))
       writeDLine.Append(delimiter)
       writeDLine.Append(_Payment.PmtAmount.ToString("0.00"))
       lines.Add(writeDLine)
@@ -169,14 +169,15 @@ Public Class ExportSage100
             invoiceArry = Split(pd.InvoiceToPay, "-")
 
             ' TRANNO drops the last dash segment, so A-B-C becomes A-B, A-B becomes A, and A
-            ' stays A, when segments are distinct.
+            ' stays A.
             If tranName.ToUpper = "TRANNO" Then
                If invoiceArry.Count > 2 Then
                   Dim tempInvoice = ""
-                  For Each segment As String In invoiceArry
-                     If segment = invoiceArry(invoiceArry.Length - 2) Then
+                  For segmentIndex As Integer = 0 To invoiceArry.Length - 1
+                     Dim segment As String = invoiceArry(segmentIndex)
+                     If segmentIndex = invoiceArry.Length - 2 Then
                         tempInvoice += segment
-                     ElseIf Not segment = invoiceArry(invoiceArry.Length - 1) Then
+                     ElseIf Not segmentIndex = invoiceArry.Length - 1 Then
                         tempInvoice = tempInvoice + segment + "-"
                      End If
 
@@ -194,9 +195,9 @@ Public Class ExportSage100
             ' Write the line
             Dim writeLine As New StringBuilder("L")
             writeLine.Append(delimiter)
-            writeLine.Append(_Payment.Customer)
+            writeLine.Append(commaSafe(_Payment.Customer))
             writeLine.Append(delimiter)
-            writeLine.Append(cleanInvoice)
+            writeLine.Append(commaSafe(cleanInvoice))
             writeLine.Append(delimiter)
             writeLine.Append(pd.AmountToApply.ToString("0.00"))
             lines.Add(writeLine)
@@ -211,7 +212,7 @@ Public Class ExportSage100
       If createForUnappliedAmt AndAlso totUnappliedAmt > 0 AndAlso totUnappliedAmt <> _Payment.PmtAmount OrElse Not hasPmtDetailLine Then
          Dim writeUnappliedLine As New StringBuilder("L")
          writeUnappliedLine.Append(delimiter)
-         writeUnappliedLine.Append(_Payment.Customer)
+         writeUnappliedLine.Append(commaSafe(_Payment.Customer))
          writeUnappliedLine.Append(delimiter)
          writeUnappliedLine.Append("UNAPPLIED")
          writeUnappliedLine.Append(delimiter)
@@ -240,7 +241,7 @@ Public Class ExportSage100
          Next
          FileClose(tempFileIndex)
 
-         If outfilePrefix <> temporarySuffix Then
+         If outfileSuffix <> temporarySuffix Then
             copyfileName = outfilePath + outfilePrefix + timeStamp + outfileSuffix
             File.Move(tempfileName, copyfileName)
          End If
@@ -254,7 +255,7 @@ Public Class ExportSage100
    Private Function GetMostRecentFile(ByVal filepath As String, ByVal prefix As String) As String
       ' Company, currency and account type in the prefix give each combination its own chain of
       ' files.
-      Dim filePaths As String() = Directory.GetFiles(filepath, prefix + "*")
+      Dim filePaths As String() = Directory.GetFiles(filepath, prefix + "*" + outfileSuffix)
       Array.Sort(filePaths, StringComparer.Ordinal)
       If filePaths.Length = 0 Then Return Nothing
       Dim newestFile = filePaths.LastOrDefault()

@@ -93,22 +93,22 @@ Public Class FileExportTests
     <Fact>
     Public Sub LockboxExtendsTheLatestFile()
         Use("LOCKBOX", "ACME_USD_bankOrigin", "ORIG1", "ACME_USD_bankRouting", "ROUT1", "ACME_USD_bankLockbox", "LBX1")
-        Assert.True(Post(Dated(Payment("ACME", 150D, "INV-1", 100D, "INV-2", 40D))).Result)
+        Assert.True(Post(Payment("ACME", 150D, "INV-1", 100D, "INV-2", 40D)).Result)
         Dim name As String = Written().Single()
         Assert.StartsWith("ACME_USD_CC_" & Now.ToString("yyyyMMdd"), name)
-        Dim day As String = Now.ToString("yyMMdd")
-        Assert.Equal({"100     ORIG1     ROUT1" & day & "0001", "200     ORIG1      ROUT1          000000000040008000802",
-                      "5001      LBX1" & day & "     ORIG1ROUT1", "6001001000001500000000000000000000000000   CCCUST100",
+        Assert.Equal({"100     ORIG1     ROUT1" & Now.ToString("yyMMdd") & "0001", "200     ORIG1      ROUT1          000000000040008000802",
+                      "5001      LBX1261201     ORIG1ROUT1", "6001001000001500000000000000000000000000   CCCUST100",
                       "40010016010             INV00000100000000000000", "40010016020             INV00000040000000000000",
-                      "40010016030      999999999900000010000000000000", "7001000 LBX1   " & day & "0010000015000",
-                      "8000000LBX1   " & day & "00100000150009", "9000009"}, Lines(name).Select(Function(l) l.TrimEnd()))
+                      "40010016030      999999999900000010000000000000", "7001000 LBX1   2612010010000015000",
+                      "8000000LBX1   26120100100000150009", "9000009"}, Lines(name).Select(Function(l) l.TrimEnd()))
 
-        Assert.True(Post(Dated(Payment("ACME", 25.5D))).Result)
+        Assert.True(Post(Payment("ACME", 1234567.89D)).Result)
         Assert.Equal({name}, Written())
         Dim records As String() = Lines(name)
         Assert.Equal("125644464789", String.Concat(records.Select(Function(l) l(0))))
-        Assert.StartsWith("7002000 LBX1   " & day & "0020000017550", records(9))
-        Assert.StartsWith("8000000LBX1   " & day & "00200000175509", records(10))
+        Assert.StartsWith("6001002", records(7))
+        Assert.StartsWith("7001000 LBX1   2612010020123471789", records(9))
+        Assert.StartsWith("8000000LBX1   26120100201234717899", records(10))
         Assert.StartsWith("9000011", records(11))
     End Sub
 
@@ -123,19 +123,21 @@ Public Class FileExportTests
             Assert.True(Post(Dated(Payment("ACME", 20D))).Result)
             Assert.Equal(2, Written().Length)
         Next
-        Assert.Equal((Now.Day + 1).ToString("00"), Lines(Written()(1))(0).Substring(27, 2))
+        Dim nextDay As String() = Lines(Written()(1))
+        Assert.Equal(Now.AddDays(1).ToString("yyMMdd"), nextDay(0).Substring(23, 6))
+        Assert.Equal("12564789", String.Concat(nextDay.Select(Function(l) l(0))))
     End Sub
 
     <Fact>
     Public Sub Sage100ExtendsTheLatestFileAndItsTotal()
         Use("SAGE100", "tranName", "TRANNO")
-        Assert.True(Post(Payment("ACME", 150D, "SC1-2-3", 100D, "INV-7", 40D)).Result)
-        Assert.True(Post(Payment("ACME", 25.5D)).Result)
+        Assert.True(Post(Payment("ACME", 150D, "SC1-2-SC1", 100D, "INV-7", 40D)).Result)
+        Assert.True(Post(Payment("ACME", 1234567.89D)).Result)
         Dim name As String = Written().Single()
-        Assert.Equal({"H," & Now.ToString("MM/dd/yyyy") & ",175.50", "D,CUST100,P-1001,150.00", "L,CUST100,SC1-2,100.00",
-                      "L,CUST100,INV,40.00", "L,CUST100,UNAPPLIED,10.00", "D,CUST100,P-1001,25.50", "L,CUST100,UNAPPLIED,25.50"}, Lines(name))
+        Assert.Equal({"H," & Now.ToString("MM/dd/yyyy") & ",1234717.89", "D,CUST100,P-1001,150.00", "L,CUST100,SC1-2,100.00",
+                      "L,CUST100,INV,40.00", "L,CUST100,UNAPPLIED,10.00", "D,CUST100,P-1001,1234567.89", "L,CUST100,UNAPPLIED,1234567.89"}, Lines(name))
 
-        Use("SAGE100", "dailyCutoff", "0")
+        Use("SAGE100", "dailyCutoff", "")
         Assert.True(Post(Payment("ACME", 5D, "INV-7", 5D)).Result)
         Assert.Equal({"H," & Now.ToString("MM/dd/yyyy") & ",5.00", "D,CUST100,P-1001,5.00", "L,CUST100,INV-7,5.00"},
                      Lines(Written().Single(Function(n) n <> name)))
@@ -150,9 +152,10 @@ Public Class FileExportTests
             For Each stamp As String In {"20250101000000000", newest, "20250301000000000", "20250201000000000"}
                 File.WriteAllLines(Path.Combine(folder, "ACME_USD_CC_" & stamp & ".txt"), {"H,01/01/2025,1.00", "D,CUST100,P-0,1.00"})
             Next
+            File.WriteAllText(Path.Combine(folder, "ACME_USD_CC_" & Now.ToString("yyyyMMdd") & "000000001.tmp"), "")
             Use(exportType, "ACME_USD_bankLockbox", "LBX1")
             Assert.True(Post(Dated(Payment("ACME", 10D))).Result)
-            Assert.Equal(4, Written().Length)
+            Assert.Equal(5, Written().Length)
             Assert.True(Lines("ACME_USD_CC_" & newest & ".txt").Length > 2, exportType)
         Next
     End Sub
@@ -178,9 +181,9 @@ Public Class FileExportTests
 
     <Fact>
     Public Sub ExporterThatIsNotReadyCannotSave()
-        For Each exportType As String In {"TOUCHPOINT", "CUSTOM", "SAGEX3"}
+        For Each exportType As String In {"TOUCHPOINT", "CUSTOM", "SAGEX3", "LOCKBOX", "SAGE100"}
             Configure("exportType", exportType, "outfilePath", Path.Combine(folder, "missing"), "outfileSuffix", "txt",
-                      "touchpointCRSuffix", "cr", "touchpointApplSuffix", "appl")
+                      "touchpointCRSuffix", "cr", "touchpointApplSuffix", "appl", "hourCutoff", "24")
             Assert.Equal("Error Code 7FE8CB: Could not save data", Post(Payment("ACME", 10D)).Value)
         Next
         Configure("exportType", "TOUCHPOINT", "outfilePath", folder, "touchpointCRSuffix", "cr")
