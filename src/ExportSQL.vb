@@ -263,10 +263,10 @@ Public Class ExportSQL
             sqlCmd.Parameters("@BilledToCustomer").Value = ""
             sqlCmd.Parameters("@SoldToCustomer").Value = ""
             sqlCmd.Parameters("@InvoiceKey").Value = ""
-            ' Without invoice lines the surcharge and invoice UDF parameters were never given a
-            ' value, and SQL Server refuses a parameter that has none.
-            For Each unset As SqlClient.SqlParameter In sqlCmd.Parameters
-                If unset.Value Is Nothing Then unset.Value = If(unset.SqlDbType = SqlDbType.Decimal, CObj(0D), "")
+            ' The surcharge and invoice UDF parameters still hold the last invoice's values, or none
+            ' without invoice lines (SQL Server refuses a parameter that has none): they are cleared.
+            For Each lineParameter As SqlClient.SqlParameter In sqlCmd.Parameters
+                If lineParameter.ParameterName.StartsWith("@Surcharge") OrElse lineParameter.ParameterName.StartsWith("@InvcUDF") Then lineParameter.Value = If(lineParameter.SqlDbType = SqlDbType.Decimal, CObj(0D), "")
             Next
 
             sqlCmd.ExecuteNonQuery()

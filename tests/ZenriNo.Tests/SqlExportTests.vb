@@ -61,6 +61,18 @@ Public Class SqlExportTests
                      rows.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))))
     End Sub
 
+    <Fact>
+    Public Sub RemainderRowCarriesNoInvoiceSurchargeOrUDF()
+        Use("SQL", connectionString)
+        Dim pmt As PaymentSend = Payment("ACME", 150D, "INV-1", 100D, "INV-2", 40D)
+        pmt.PmtDetails(1).SurchargeFee = 2D
+        pmt.PmtDetails(1).UDF1 = "X"
+        Assert.True(Post(pmt).Result)
+        Dim remainder As DataRow = Query("SELECT SurchargeFee, InvcUDF1 FROM stgLSApprovedPayments WHERE InvoiceToPay = ''").Rows(0)
+        Assert.Equal(0D, CDec(remainder(0)))
+        Assert.Equal("", remainder(1))
+    End Sub
+
     <Theory, InlineData("SQL"), InlineData("SAGE500")>
     Public Sub StagesPaymentWithoutLinesAsOneRow(ByVal exportType As String)
         Use(exportType, connectionString)
