@@ -434,7 +434,7 @@ Public Class ExportEpicorBO
                                     sWarnings = "The following was reported:"
                                 Else
                                     bIsError = True
-                                    sErrors = "The following backend error occurred:"
+                                    If sErrors = "" Then sErrors = "The following backend error occurred:"
                                 End If
                             End If
                             If bIsError Then sErrors &= vbCrLf & vbTab Else sWarnings &= vbCrLf & vbTab
@@ -467,7 +467,7 @@ Public Class ExportEpicorBO
                                         sWarnings = "The following was reported:"
                                     Else
                                         bIsError = True
-                                        sErrors = "The following backend error occurred:"
+                                        If sErrors = "" Then sErrors = "The following backend error occurred:"
                                     End If
                                 End If
                                 If bIsError Then sErrors &= vbCrLf & vbTab Else sWarnings &= vbCrLf & vbTab
