@@ -23,19 +23,20 @@ Public Class ImportILaunch
     Public WriteOnly Property Company As String
         Set(ByVal value As String)
             ' A session is created only when none exists and KineticConnection is True. An
-            ' existing session is reused and only its company changes.
+            ' existing session is reused and only its company changes; without one there is no
+            ' company to set, and the adapters' BOConnect reports that.
             If _session Is Nothing AndAlso KineticConnection Then
                 WebhookService.sendMessageToSocket("Attempting to Create Epicor Session")
                 _session = New Ice.Core.Session(DSN_EPICOR_UID, DSN_EPICOR_PWD, ImportConnectionStr, Ice.License.LicensableUserCounts.DefaultUser, SysConfigPath, False, Nothing, Nothing)
             End If
             WebhookService.sendMessageToSocket("Setting Epicor Company")
-            _session.CompanyID = value
+            If _session IsNot Nothing Then _session.CompanyID = value
         End Set
     End Property
 
     Public Sub New()
         ' Each instance adds its own handler to the process-wide AssemblyResolve event, and
-        ' dispose does not remove it.
+        ' dispose removes it.
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveEventHandler
     End Sub
 
@@ -82,6 +83,7 @@ Public Class ImportILaunch
             _session.Dispose()
             _session = Nothing
         End If
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveEventHandler
     End Sub
 
     ''' <summary>
@@ -130,10 +132,16 @@ Public Class ImportILaunch
                 End If
                 ' Returning Nothing lets the runtime report that the assembly could not be loaded.
                 If stream Is Nothing Then Return Nothing
-                ' An upper bound of Length - 1 gives an array of exactly Length bytes.
+                ' An upper bound of Length - 1 gives an array of exactly Length bytes. Resources
+                ' that are not an assembly give Nothing, as a missing resource does.
                 bytes = New Byte(stream.Length - 1) {}
                 stream.Read(bytes, 0, bytes.Length)
-                dll = [Assembly].Load(bytes)
+                stream.Close()
+                Try
+                    dll = [Assembly].Load(bytes)
+                Catch ex As BadImageFormatException
+                    Return Nothing
+                End Try
 
                 Return dll
 

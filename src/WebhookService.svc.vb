@@ -12,11 +12,6 @@ Public Class WebhookService
 
 
     ''' <summary>
-    ''' Shared by every instance and concurrent request; each diagnostic message replaces it
-    ''' with a new socket.
-    ''' </summary>
-    Friend Shared _socketSender As System.Net.Sockets.Socket = Nothing
-    ''' <summary>
     ''' Shared across all requests and overwritten by each PostPayment call, so one call's
     ''' EnableLogging reading applies to every call in flight.
     ''' </summary>
@@ -150,9 +145,7 @@ Public Class WebhookService
                             oReturn.Result = False
                             oReturn.Value = "Error Code 98A31B: Could not connect to database"
                             bHasError = True
-                        End If
-
-                        If objExport.exportPayments(_Payment, oReturn) = False Then
+                        ElseIf objExport.exportPayments(_Payment, oReturn) = False Then
                             sendMessageToSocket("SQL ExportPayments failed.")
                             bHasError = True
                         End If
@@ -173,9 +166,7 @@ Public Class WebhookService
                             oReturn.Result = False
                             oReturn.Value = "Error Code 98A31B: Could not connect to database"
                             bHasError = True
-                        End If
-
-                        If objExport.exportPayments(_Payment, oReturn) = False Then
+                        ElseIf objExport.exportPayments(_Payment, oReturn) = False Then
                             sendMessageToSocket("SQL ExportPayments failed.")
                             bHasError = True
                         End If
@@ -191,9 +182,13 @@ Public Class WebhookService
                     ' found in the CLIENTPATH folder.
                     AddHandler AppDomain.CurrentDomain.AssemblyResolve, New ResolveEventHandler(AddressOf ResolveEventHandler)
                     sendMessageToSocket("Ready to resolve.")
-                    If exportEpicor(_Payment, bCreateLine, oReturn) = False Then
-                        Return oReturn
-                    End If
+                    Try
+                        If exportEpicor(_Payment, bCreateLine, oReturn) = False Then
+                            Return oReturn
+                        End If
+                    Finally
+                        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, New ResolveEventHandler(AddressOf ResolveEventHandler)
+                    End Try
                 Case "CUSTOM"
                     Dim objExport As New ExportCustom(_Payment, bCreateLine)
                     If objExport.exportReady = False Then
@@ -289,10 +284,12 @@ Public Class WebhookService
             sendMessageToSocket("Epicor Export is not ready.")
             oReturn.Result = False
             oReturn.Value = "Error Code 98A31B: Could not connect to Epicor"
+            objExport.Dispose()
             Return False
         Else
             If objExport.exportPayments(_Payment, oReturn) = False Then
                 sendMessageToSocket("SQL ExportPayments failed.")
+                objExport.Dispose()
                 Return False
             End If
         End If
@@ -331,7 +328,7 @@ Public Class WebhookService
             assemblyToResolve = If(args.Name.Contains(","), args.Name.Substring(0, args.Name.IndexOf(","c)).ToLower(), args.Name)
             fi = fiAll.FirstOrDefault(Function(f) assemblyToResolve.Replace(".resources", "").Equals(f.Name.ToLower().Replace(".dll", "").Replace(".exe", "")))
 
-            assemblyPath = System.IO.Path.Combine(assemblyPath, args.Name.Substring(0, args.Name.IndexOf(",")) & ".dll")
+            assemblyPath = System.IO.Path.Combine(assemblyPath, If(args.Name.Contains(","), args.Name.Substring(0, args.Name.IndexOf(",")), args.Name) & ".dll")
 
             ' A satellite resources request is served from the main assembly's embedded
             ' resources, not from a separate file.
@@ -370,9 +367,15 @@ Public Class WebhookService
                 'Now, load the assembly based on the Byte Array... 
                 Dim assembly As Byte() = New Byte(resourcesStream.Length - 1) {}
                 ' The buffer is sized to the full stream length, and the bytes are loaded as
-                ' an assembly.
+                ' an assembly. Resources that are not an assembly give Nothing, and the runtime
+                ' falls back to the main assembly's own resources.
                 resourcesStream.Read(assembly, 0, assembly.Length)
-                assemblyResult = System.Reflection.Assembly.Load(assembly)
+                resourcesStream.Close()
+                Try
+                    assemblyResult = System.Reflection.Assembly.Load(assembly)
+                Catch ex As BadImageFormatException
+                    Return Nothing
+                End Try
 
                 Return assemblyResult
             ElseIf fi IsNot Nothing Then
@@ -418,25 +421,23 @@ Public Class WebhookService
                 Dim ipHostInfo As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName())
                 Dim ipAddress As System.Net.IPAddress = ipHostInfo.AddressList(0)
                 Dim ipEndPoint As New System.Net.IPEndPoint(ipAddress, 11000)
-                ' Create one Tcp/Ip socket
-                _socketSender = New Net.Sockets.Socket(ipAddress.AddressFamily, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
-
-                If Not IsNothing(_socketSender) Then
+                ' Create one Tcp/Ip socket for this message, closed by End Using even when a step fails
+                Using socketSender As New Net.Sockets.Socket(ipAddress.AddressFamily, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
                     ' Connect the socket to the specified end point
-                    _socketSender.Connect(ipEndPoint)
+                    socketSender.Connect(ipEndPoint)
 
                     ' Message sent to the listener
                     Dim msgToServer As String = Message & "<EOF>"
                     ' Encodes message in order to be sent
                     Dim encMsg As Byte() = System.Text.Encoding.ASCII.GetBytes(msgToServer)
                     ' Sends encoded message
-                    _socketSender.Send(encMsg)
+                    socketSender.Send(encMsg)
 
                     ' Disables a Socket to send and receive data
-                    _socketSender.Shutdown(System.Net.Sockets.SocketShutdown.Both)
+                    socketSender.Shutdown(System.Net.Sockets.SocketShutdown.Both)
                     ' Closes opened Socket
-                    _socketSender.Close()
-                End If
+                    socketSender.Close()
+                End Using
             Catch ex As Exception
 
             End Try

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Net.Sockets
+Imports System.Reflection
 Imports Xunit
 
 ''' <summary>
@@ -10,13 +11,14 @@ Public Class EpicorExportTests
     ' "epicor", "epicor-pass" and the connection string, encrypted by openssl with YOUR_DECRYPTION_KEY.
     Private ReadOnly clientPath As String = RepoPath(Path.Combine("stubs", "Epicor", "bin"))
     Private ReadOnly posted As String = Path.Combine(clientPath, "posted")
+    Private ReadOnly settings As String() = {"exportType", "EPICOR", "KINETICCONNECTION", "True", "CLIENTPATH", clientPath, "EnableLogging", "False",
+                  "DSN_EPICOR_UID", "U2FsdGVkX1/8wMow4sAoaxrL4EsQIqD4qiLKFW90H3M=",
+                  "DSN_EPICOR_PWD", "U2FsdGVkX19n+4vX3fwidTCxSyPLMYQBdZFGkTGQYJQ=",
+                  "KINETICCONNECTIONSTRING", "U2FsdGVkX19hJBMwE9kp1rKjzy2fbCz7V7ZCVKBTMkba39D1VAI9ldI7uDlsz0Pl"}
 
     Public Sub New()
         If Directory.Exists(posted) Then Directory.Delete(posted, True)
-        Configure("exportType", "EPICOR", "KINETICCONNECTION", "True", "CLIENTPATH", clientPath, "EnableLogging", "False",
-                  "DSN_EPICOR_UID", "U2FsdGVkX1/8wMow4sAoaxrL4EsQIqD4qiLKFW90H3M=",
-                  "DSN_EPICOR_PWD", "U2FsdGVkX19n+4vX3fwidTCxSyPLMYQBdZFGkTGQYJQ=",
-                  "KINETICCONNECTIONSTRING", "U2FsdGVkX19hJBMwE9kp1rKjzy2fbCz7V7ZCVKBTMkba39D1VAI9ldI7uDlsz0Pl")
+        Configure(settings)
     End Sub
 
     Private Function Saved(ByVal name As String) As String()
@@ -90,5 +92,32 @@ Public Class EpicorExportTests
         Finally
             listener.Stop()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub WithoutKineticConnectionTheAdaptersCannotConnect()
+        Configure(settings.Concat({"KINETICCONNECTION", "False"}).ToArray())
+        Dim answer As PaymentReturn = Post(Payment("EPIC01", 10D))
+        Assert.False(answer.Result)
+        Assert.Equal("Error Code 1334EP: Unable to connect to Cash Receipts Adapter: ", answer.Value)
+    End Sub
+
+    <Fact>
+    Public Sub LeavesNoAssemblyResolveHandlersBehind()
+        Dim handlers As FieldInfo = GetType(AppDomain).GetField("AssemblyResolve", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Dim count As Func(Of Integer) = Function() If(CType(handlers.GetValue(AppDomain.CurrentDomain), [Delegate])?.GetInvocationList().Length, 0)
+        Dim before As Integer = count()
+        Assert.True(Post(Payment("EPIC01", 10D)).Result)
+        Assert.False(Post(Payment(Nothing, 10D)).Result)
+        Assert.Equal(before, count())
+    End Sub
+
+    <Fact>
+    Public Sub ResolveHandlerAnswersNothingForWhatItCannotLoad()
+        Dim service As New WebhookService()
+        Assert.Null(service.ResolveEventHandler(Nothing, New ResolveEventArgs("NoSuchAssembly")))
+        ' The tests' own assembly holds Strings.resources, which is not an assembly.
+        Configure("CLIENTPATH", AppDomain.CurrentDomain.BaseDirectory)
+        Assert.Null(service.ResolveEventHandler(Nothing, New ResolveEventArgs("ZenriNo.Tests.resources, Version=1.0.0.0, Culture=de, PublicKeyToken=null")))
     End Sub
 End Class
