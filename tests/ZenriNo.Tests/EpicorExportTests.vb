@@ -84,8 +84,7 @@ Public Class EpicorExportTests
     Public Sub ReportsEmptyInvoiceAndSavesTheRest()
         Dim listener As TcpListener = DiagnosticsListener()
         Try
-            Configure("exportType", "EPICOR", "KINETICCONNECTION", "True", "CLIENTPATH", clientPath, "EnableLogging", "True",
-                      "DSN_EPICOR_UID", "U2FsdGVkX1/8wMow4sAoaxrL4EsQIqD4qiLKFW90H3M=")
+            Configure(settings.Concat({"EnableLogging", "True"}).ToArray())
             Assert.True(Post(Payment("EPIC01", 30D, "", 10D, "INV-2", 20D)).Result)
             Assert.Contains(PostPaymentTests.Received(listener), Function(m) m.StartsWith("Detail Exception: Invoice number is required"))
             Assert.Equal({"CashDtl=INV-2|2026-12-01|20"}, Saved("CashRec-EPIC01-ATCUSD-1").Where(Function(l) l.StartsWith("CashDtl=")))
