@@ -25,10 +25,8 @@ Public Class ExportEpicorBO
         Dim dsnPWD As String
         Dim Kinetic_DSN As String
 
-        Dim lcTemp As String = ""
-        lcTemp = "KINETICCONNECTION"
         ' A missing or unparseable KINETICCONNECTION leaves usesKinetic False.
-        Boolean.TryParse(safeAppSettings(lcTemp), usesKinetic)
+        Boolean.TryParse(safeAppSettings("KINETICCONNECTION"), usesKinetic)
         dsnUID = oCommon.DecryptInfo(safeAppSettings(appKey:="DSN_EPICOR_UID"), "YOUR_DECRYPTION_KEY")
         dsnPWD = oCommon.DecryptInfo(safeAppSettings(appKey:="DSN_EPICOR_PWD"), "YOUR_DECRYPTION_KEY")
         Kinetic_DSN = oCommon.DecryptInfo(safeAppSettings(appKey:="KINETICCONNECTIONSTRING"), "YOUR_DECRYPTION_KEY")

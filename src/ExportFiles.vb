@@ -531,7 +531,7 @@ Public Class ExportCSV
         End If
 
         '***Generate Filename with timestamp here -- same for all detail lines of this payment so plug it into this stringbuilder rather than variable***
-        Dim sb As String = Now.Year.ToString() & _
+        outfileName = Now.Year.ToString() & _
                                         Now.Month.ToString() & _
                                         Now.Day.ToString() & _
                                         Now.Hour.ToString() & _
@@ -540,7 +540,6 @@ Public Class ExportCSV
                                         Now.Millisecond.ToString()
 
         'Create Filename and Full File Path
-        outfileName = sb
         ' Unpadded date and time parts, so month 1 day 12 and month 11 day 2 give the same
         ' digits. Two calls in the same millisecond collide.
         outfileFullPath = outfilePath & outfilePrefix & outfileName & temporarySuffix

@@ -326,8 +326,7 @@ Public Class ExportLockbox
         If Me.createForUnappliedAmt AndAlso pmtAppliedAmt > 0 AndAlso pmtAppliedAmt <> _Payment.PmtAmount OrElse dtlsOrInvcUsed = False Then
             ' Numbered after the detail lines, so three details give 04. _pmtCount keeps its value
             ' between calls on the same instance.
-            Dim unapplidPmts As Integer = _pmtCount + 1
-            Dim unappliedPmts As String = unapplidPmts.ToString("00")
+            Dim unappliedPmts As String = (_pmtCount + 1).ToString("00")
 
             'unapplied amount
             Dim pmtUnapplied As New StringBuilder("4")

@@ -258,9 +258,8 @@ Public Class ExportSage100
       Dim filePaths As String() = Directory.GetFiles(filepath, prefix + "*" + outfileSuffix)
       Array.Sort(filePaths, StringComparer.Ordinal)
       If filePaths.Length = 0 Then Return Nothing
-      Dim newestFile = filePaths.LastOrDefault()
-      mostRecentFile = newestFile
-      Return newestFile
+      mostRecentFile = filePaths.LastOrDefault()
+      Return mostRecentFile
    End Function
 
    ''' <summary>

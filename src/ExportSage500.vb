@@ -240,9 +240,7 @@ Public Class ExportSage500
     ''' </summary>
     Private Function safeToString(ByVal checkThis As Object) As String
         If checkThis Is Nothing Then Return ""
-        Dim thisString As String = TryCast(checkThis, String)
-        If thisString Is Nothing Then Return ""
-        Return thisString
+        Return If(TryCast(checkThis, String), "")
     End Function
 
     ''' <summary>
@@ -251,9 +249,7 @@ Public Class ExportSage500
     Private Function safeToDecimal(ByVal checkThis As Object) As Decimal
         If checkThis Is Nothing Then Return 0
         Try
-            Dim inputInt As Nullable(Of Decimal) = Convert.ToDecimal(checkThis)
-            If Not inputInt.HasValue Then Return 0
-            Return inputInt
+            Return Convert.ToDecimal(checkThis)
         Catch ex As Exception
             Return 0
         End Try

@@ -70,8 +70,7 @@ Public Class ImportILaunch
     End Property
     Public ReadOnly Property WhoAmI As String Implements Ice.Lib.Framework.ILaunch.WhoAmI
         Get
-            Dim result As String = "ILaunch"
-            Return result
+            Return "ILaunch"
         End Get
     End Property
 

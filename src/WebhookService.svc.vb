@@ -35,8 +35,7 @@ Public Class WebhookService
         ' A missing or empty EnableLogging leaves the flag as the last call set it. Any text
         ' other than True or False (case-insensitive) turns it off, because TryParse writes
         ' False when it fails.
-        Dim sCreatePmtLine As String = "EnableLogging"
-        sTmpVal = safeAppSettings(sCreatePmtLine)
+        sTmpVal = safeAppSettings("EnableLogging")
         If String.IsNullOrWhiteSpace(sTmpVal) = False Then
             Boolean.TryParse(sTmpVal, _LoggingEnabled)
         End If
