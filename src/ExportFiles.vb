@@ -152,9 +152,7 @@ Public Class ExportTouchpoint
         oneLineCR.Append(",")
         oneLineCR.Append(commaSafe("", ","))
         oneLineCR.Append(",")
-        ' CDate throws if PmtDate cannot be read as a date. At this point no file has been
-        ' written yet.
-        oneLineCR.Append(commaSafe(Format(CDate(_Payment.PmtDate), "MM/dd/yyyy"), ","))
+        oneLineCR.Append(commaSafe(Format(_Payment.PmtDate, "MM/dd/yyyy"), ","))
         oneLineCR.Append(",")
         oneLineCR.Append(commaSafe(_Payment.Currency, ","))
         oneLineCR.Append(",")
@@ -243,9 +241,7 @@ Public Class ExportTouchpoint
                 oneLineAppl.Append(",")
                 oneLineAppl.Append(commaSafe(line.InvoiceToPay, ","))
                 oneLineAppl.Append(",")
-                ' If this CDate throws, the CR file has already been written and renamed, and
-                ' no application file follows.
-                oneLineAppl.Append(commaSafe(Format(CDate(_Payment.PmtDate), "MM/dd/yyyy"), ","))
+                oneLineAppl.Append(commaSafe(Format(_Payment.PmtDate, "MM/dd/yyyy"), ","))
                 oneLineAppl.Append(",")
                 oneLineAppl.Append(commaSafe(CStr(line.AmountToApply), ","))
                 oneLineAppl.Append(",")
@@ -276,7 +272,7 @@ Public Class ExportTouchpoint
             oneLineAppl.Append(",")
             oneLineAppl.Append(commaSafe("", ","))
             oneLineAppl.Append(",")
-            oneLineAppl.Append(commaSafe(Format(CDate(_Payment.PmtDate), "MM/dd/yyyy"), ","))
+            oneLineAppl.Append(commaSafe(Format(_Payment.PmtDate, "MM/dd/yyyy"), ","))
             oneLineAppl.Append(",")
             oneLineAppl.Append(commaSafe(CStr(unappliedAMt), ","))
             oneLineAppl.Append(",")

@@ -129,9 +129,9 @@ Public Class ExportLockbox
         ' The last underscore segment of the name, minus its extension, must be the 17-digit stamp
         ' made in the constructor. Any other file matching the prefix makes ParseExact throw.
         If Me.mostRecentFile IsNot Nothing Then
-            Dim mostRecentStrs As String() = Me.mostRecentFile.Split(New Char() {CChar("_")})
+            Dim mostRecentStrs As String() = Me.mostRecentFile.Split(New Char() {"_"c})
             Dim timeStampOfRecent As String = mostRecentStrs.Last
-            Dim outFileDate As String() = timeStampOfRecent.Split(New Char() {CChar(".")})
+            Dim outFileDate As String() = timeStampOfRecent.Split(New Char() {"."c})
             mostRecentFileDate = DateTime.ParseExact(outFileDate(0), "yyyyMMddHHmmssfff", CultureInfo.InvariantCulture)
             bankEffectiveDate = DateTime.ParseExact(Me.timeStamp, "yyyyMMddHHmmssfff", CultureInfo.InvariantCulture)
             Me.recentCurrentDiff = DateDiff("d", mostRecentFileDate.Date, bankEffectiveDate.Date)
@@ -383,23 +383,23 @@ Public Class ExportLockbox
         ' The old file is deleted first because File.Move fails on an existing target.
         If File.Exists(copyfileName) Then
             Dim fileNum As Long = FreeFile()
-            FileOpen(CType(fileNum, Integer), Me.tempfileName, OpenMode.Output)
+            FileOpen(fileNum, Me.tempfileName, OpenMode.Output)
 
             For Each bls As StringBuilder In BAIstrs
-                PrintLine(CType(fileNum, Integer), bls.ToString)
+                PrintLine(fileNum, bls.ToString)
             Next
-            FileClose(CType(fileNum, Integer))
+            FileClose(fileNum)
 
             File.Delete(copyfileName)
             File.Move(Me.tempfileName, copyfileName)
         Else 'create new output file
             Dim fileNum As Long = FreeFile()
-            FileOpen(CType(fileNum, Integer), Me.tempfileName, OpenMode.Output)
+            FileOpen(fileNum, Me.tempfileName, OpenMode.Output)
 
             For Each bls In BAIstrs
-                PrintLine(CType(fileNum, Integer), bls.ToString)
+                PrintLine(fileNum, bls.ToString)
             Next
-            FileClose(CType(fileNum, Integer))
+            FileClose(fileNum)
 
             If Me.outfileSuffix <> Me.temporarySuffix Then
                 Me.copyfileName = Me.outfilePath & Me.outfilePrefix & Me.timeStamp & Me.outfileSuffix
