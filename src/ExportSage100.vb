@@ -109,7 +109,7 @@ Public Class ExportSage100
          ' Read in current header and voucher lines
          Using sr As New System.IO.StreamReader(mostRecentFile)
             Dim line As String = Nothing
-            Dim headererWritten As Boolean = False
+            Dim headerWritten As Boolean = False
             Dim dateHeader As String = ""
 
             While sr.Peek >= 0
@@ -125,14 +125,14 @@ Public Class ExportSage100
                Else
                   ' The old H line is not copied. A new header with the original date and the
                   ' updated total is inserted before the first other line.
-                  If Not headererWritten Then
+                  If Not headerWritten Then
                      Dim headerTotal As New StringBuilder("H")
                      headerTotal.Append(delimiter)
                      headerTotal.Append(dateHeader)
                      headerTotal.Append(delimiter)
                      headerTotal.Append(fileTotal.ToString("0.00"))
                      lines.Add(headerTotal)
-                     headererWritten = True
+                     headerWritten = True
 
                   End If
 

@@ -101,8 +101,8 @@ Public Class ExportSageX3
 
     Public Function exportPayments(ByRef _Payment As PaymentSend, ByRef _PmtReturn As PaymentReturn) As Boolean
 
-        Dim transactionCodes As List(Of StringBuilder)
-        Dim customerRecords As StringBuilder
+        Dim fileLines As List(Of StringBuilder)
+        Dim paymentHeader As StringBuilder
 
         Dim sbErr As New StringBuilder
 
@@ -112,10 +112,10 @@ Public Class ExportSageX3
             Return False
         End If
 
-        transactionCodes = New List(Of StringBuilder)
+        fileLines = New List(Of StringBuilder)
 
         ' Post heading record
-        customerRecords = New StringBuilder("P")
+        paymentHeader = New StringBuilder("P")
         Dim acctType1 As String = ""
         Dim acctType2 As String = ""
 
@@ -132,50 +132,50 @@ Public Class ExportSageX3
 
         ' Columns are fixed by position. Adding or dropping one delimiter shifts every later
         ' column.
-        customerRecords.Append(delimiter)                '  column 2
-        customerRecords.Append(delimiter)                '  column 3
-        customerRecords.Append(acctType1)                       '  column 4
-        customerRecords.Append(delimiter)                '  column 5
-        customerRecords.Append(delimiter)                '  column 6
-        customerRecords.Append(commaSafe(_Payment.PmtID, ",", """"))                    '  column 7 - check no
-        customerRecords.Append(delimiter)                '  column 8
-        customerRecords.Append(commaSafe(_Payment.Customer, ",", """"))                      '  column 9
-        customerRecords.Append(delimiter)                '  column 10
-        customerRecords.Append(commaSafe(_Payment.WHParameter1, ",", """"))                      '  column 11
-        customerRecords.Append(delimiter)                '  column 12
-        customerRecords.Append(commaSafe(_Payment.WHParameter2, ",", """"))                      '  column 13
-        customerRecords.Append(delimiter)                '  column 14
-        customerRecords.Append(commaSafe(_Payment.WHParameter3, ",", """"))                      '  column 15
-        customerRecords.Append(delimiter)                '  column 16
-        customerRecords.Append(acctType2)                       '  column 17
-        customerRecords.Append(delimiter)                '  column 18
-        customerRecords.Append(commaSafe(_Payment.WHParameter4, ",", """"))                      '  column 19
-        customerRecords.Append(delimiter)                '  column 20
-        customerRecords.Append(commaSafe(_Payment.WHParameter5, ",", """"))                      '  column 21
-        customerRecords.Append(delimiter)                '  column 22
-        customerRecords.Append(commaSafe("2", ",", """"))                                    '  column 23
-        customerRecords.Append(delimiter)                '  column 24
-        customerRecords.Append(commaSafe(_Payment.Currency, ",", """"))               '  column 25
-        customerRecords.Append(delimiter)                '  column 26
-        customerRecords.Append(commaSafe(_Payment.PmtAmount, ",", """"))               '  column 27
-        customerRecords.Append(delimiter)                '  column 28
+        paymentHeader.Append(delimiter)                '  column 2
+        paymentHeader.Append(delimiter)                '  column 3
+        paymentHeader.Append(acctType1)                       '  column 4
+        paymentHeader.Append(delimiter)                '  column 5
+        paymentHeader.Append(delimiter)                '  column 6
+        paymentHeader.Append(commaSafe(_Payment.PmtID, ",", """"))                    '  column 7 - check no
+        paymentHeader.Append(delimiter)                '  column 8
+        paymentHeader.Append(commaSafe(_Payment.Customer, ",", """"))                      '  column 9
+        paymentHeader.Append(delimiter)                '  column 10
+        paymentHeader.Append(commaSafe(_Payment.WHParameter1, ",", """"))                      '  column 11
+        paymentHeader.Append(delimiter)                '  column 12
+        paymentHeader.Append(commaSafe(_Payment.WHParameter2, ",", """"))                      '  column 13
+        paymentHeader.Append(delimiter)                '  column 14
+        paymentHeader.Append(commaSafe(_Payment.WHParameter3, ",", """"))                      '  column 15
+        paymentHeader.Append(delimiter)                '  column 16
+        paymentHeader.Append(acctType2)                       '  column 17
+        paymentHeader.Append(delimiter)                '  column 18
+        paymentHeader.Append(commaSafe(_Payment.WHParameter4, ",", """"))                      '  column 19
+        paymentHeader.Append(delimiter)                '  column 20
+        paymentHeader.Append(commaSafe(_Payment.WHParameter5, ",", """"))                      '  column 21
+        paymentHeader.Append(delimiter)                '  column 22
+        paymentHeader.Append(commaSafe("2", ",", """"))                                    '  column 23
+        paymentHeader.Append(delimiter)                '  column 24
+        paymentHeader.Append(commaSafe(_Payment.Currency, ",", """"))               '  column 25
+        paymentHeader.Append(delimiter)                '  column 26
+        paymentHeader.Append(commaSafe(_Payment.PmtAmount, ",", """"))               '  column 27
+        paymentHeader.Append(delimiter)                '  column 28
         ' Columns 29 and 31 each hold the payment date as yyyyMMdd, built from the year and a
         ' zero-padded month and day; month 3 gives "03".
-        customerRecords.Append(commaSafe(_Payment.PmtDate.Year.ToString, ",", """"))    ' column 29
-        customerRecords.Append(commaSafe(_Payment.PmtDate.Month.ToString("d2"), ",", """"))    ' column 29
-        customerRecords.Append(commaSafe(_Payment.PmtDate.Day.ToString("d2"), ",", """"))    ' column 29
-        customerRecords.Append(delimiter)                '  column 30
-        customerRecords.Append(commaSafe(_Payment.PmtDate.Year.ToString, ",", """"))   '  column 31
-        customerRecords.Append(commaSafe(_Payment.PmtDate.Month.ToString("d2"), ",", """"))   '  column 31
-        customerRecords.Append(commaSafe(_Payment.PmtDate.Day.ToString("d2"), ",", """"))   '  column 31
-        customerRecords.Append(delimiter)                '  column 32
-        customerRecords.Append(vbCrLf)
+        paymentHeader.Append(commaSafe(_Payment.PmtDate.Year.ToString, ",", """"))    ' column 29
+        paymentHeader.Append(commaSafe(_Payment.PmtDate.Month.ToString("d2"), ",", """"))    ' column 29
+        paymentHeader.Append(commaSafe(_Payment.PmtDate.Day.ToString("d2"), ",", """"))    ' column 29
+        paymentHeader.Append(delimiter)                '  column 30
+        paymentHeader.Append(commaSafe(_Payment.PmtDate.Year.ToString, ",", """"))   '  column 31
+        paymentHeader.Append(commaSafe(_Payment.PmtDate.Month.ToString("d2"), ",", """"))   '  column 31
+        paymentHeader.Append(commaSafe(_Payment.PmtDate.Day.ToString("d2"), ",", """"))   '  column 31
+        paymentHeader.Append(delimiter)                '  column 32
+        paymentHeader.Append(vbCrLf)
 
         'write the data
         Dim paymentRemainder As Decimal = _Payment.PmtAmount
         Dim hasDetails As Boolean = False
 
-        transactionCodes.Add(customerRecords)
+        fileLines.Add(paymentHeader)
         If Not _Payment.PmtDetails Is Nothing AndAlso _Payment.PmtDetails.Count > 0 Then
             For Each invoice As PaymentSendDetails In _Payment.PmtDetails
                 Dim detail As New StringBuilder("D")
@@ -233,7 +233,7 @@ Public Class ExportSageX3
                 detail.Append(delimiter)                        ' column 24
                 detail.Append(vbCrLf)
 
-                transactionCodes.Add(detail)
+                fileLines.Add(detail)
                 paymentRemainder -= invoice.AmountToApply
             Next
             hasDetails = True
@@ -242,25 +242,25 @@ Public Class ExportSageX3
         ' over. It is always written when there are no details, and then it holds the whole
         ' payment.
         If (createForUnappliedAmt AndAlso paymentRemainder > 0) OrElse (Not hasDetails) Then
-            Dim discDetail As New StringBuilder("D")
-            discDetail.Append(delimiter)
-            discDetail.Append(commaSafe(paymentRemainder, ",", """"))
-            discDetail.Append(delimiter)
-            discDetail.Append(delimiter)
-            discDetail.Append(delimiter)
-            discDetail.Append(delimiter)
-            discDetail.Append(delimiter)
-            discDetail.Append(vbCrLf)
+            Dim remainderDetail As New StringBuilder("D")
+            remainderDetail.Append(delimiter)
+            remainderDetail.Append(commaSafe(paymentRemainder, ",", """"))
+            remainderDetail.Append(delimiter)
+            remainderDetail.Append(delimiter)
+            remainderDetail.Append(delimiter)
+            remainderDetail.Append(delimiter)
+            remainderDetail.Append(delimiter)
+            remainderDetail.Append(vbCrLf)
 
-            transactionCodes.Add(discDetail)
+            fileLines.Add(remainderDetail)
 
         End If
 
         ' AppendAllText creates the file when it is absent and appends otherwise. Payments whose
         ' names share a time stamp, or all payments when the setting is "none", build up in one
         ' file.
-        For Each customerRecords In transactionCodes
-            IO.File.AppendAllText(copyfileName, customerRecords.ToString)
+        For Each fileLine As StringBuilder In fileLines
+            IO.File.AppendAllText(copyfileName, fileLine.ToString)
         Next
         Return True
 
