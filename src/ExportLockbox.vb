@@ -109,7 +109,7 @@ Public Class ExportLockbox
 
         Dim daysToEffDate As Integer = 0
         Dim pmtCount As Integer = 1
-        Dim pmtCount2 As Integer = 1
+        Dim totalPmtCount As Integer = 1
 
         'BAI Counts
         Dim lockboxCount As Integer = 1
@@ -217,7 +217,7 @@ Public Class ExportLockbox
                         Dim pennies As String = lineFile.Substring(21 + 11, 2)
                         Dim lbxTotalAmt As Decimal = wholeDollars & "." & pennies
                         totalCredits += lbxTotalAmt
-                        pmtCount2 += lbxPmtTot
+                        totalPmtCount += lbxPmtTot
                     End If
                     If lineFile.StartsWith("8") Then
                     End If
@@ -366,7 +366,7 @@ Public Class ExportLockbox
         lockboxTotal.Append(Me.GetValidString(_Payment.PmtDate.Day.ToString, 2, "0", kRight))
         ' Starts at 1 for this payment and adds the count from every 7 record read, so it spans
         ' all lockboxes in the file. totalCredits is built the same way.
-        lockboxTotal.Append(Me.GetValidString(pmtCount2, 3, "0", kRight)) 'count of records in lockbox
+        lockboxTotal.Append(Me.GetValidString(totalPmtCount, 3, "0", kRight)) 'count of records in lockbox
         lockboxTotal.Append(Me.GetValidString(Replace(totalCredits.ToString("0.00"), ".", ""), 10, "0", kRight))
         lockboxTotal.Append(Me.GetValidString("9", 1, " ", kLeft))
         lockboxTotal.Append(Me.GetValidString(" ", 47, " ", kLeft))
